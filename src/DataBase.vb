@@ -717,6 +717,7 @@ Public Class DataBase
       Case DBServerType.MY_SQL
         Return "CAST(" & p_Value & " AS " & "CHAR" & ")"
       Case DBServerType.ORACLE
+        Return "cast" & "(" & p_Value & " as " & "varchar2 (60)" & ")"
       Case DBServerType.SQL_Server
         Return "cast" & "(" & p_Value & " as " & "varchar (60)" & ")"
       Case DBServerType.SQL_Server_OLE
@@ -747,6 +748,7 @@ Public Class DataBase
         Case DBServerType.MY_SQL
           If strName.Length = 0 Then
             strName = "CONCAT(" & arrColumns(iLoop)
+            If UBound(arrColumns) = 0 Then strName = strName & ")"
           ElseIf iLoop = UBound(arrColumns) Then
             strName = strName & "," & "'" & "_" & "'" & "," & arrColumns(iLoop) & ")"
           Else

@@ -1,0 +1,93 @@
+Imports System.Data
+Imports MILARA
+Imports Xunit
+
+''' <summary>The jobs of JOBS.md 1 and 3 to 7, one body for every server type.</summary>
+Public MustInherit Class JobTests
+  Protected MustOverride ReadOnly Property Kind As DBServerType
+  Protected MustOverride Function Open() As DataBase
+  ''' <summary>Opens with a wrong password, file or database.</summary>
+  Protected MustOverride Function OpenBad() As DataBase
+
+  Protected ReadOnly Table As String = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
+
+  Protected Function Filled() As DataBase
+    Dim db As DataBase = Open()
+    Assert.True(db.ExecuteNonQuery("CREATE TABLE " & Table & " (id INT, name VARCHAR(20), Data_Value VARCHAR(20))") < 1)
+    Assert.Equal(3, db.ExecuteNonQuery("INSERT INTO " & Table & " VALUES (1, 'a', '2.5'), (2, 'b', '10'), (3, NULL, '4')"))
+    Return db
+  End Function
+
+  <Fact> Public Sub OpensAConnection()
+    Using db As DataBase = Open()
+      Assert.Equal(Kind, db.ServerType)
+      Assert.Equal(ConnectionState.Open, db.GetConnection.State)
+      Assert.Contains("=", db.ConnectionString)
+    End Using
+  End Sub
+
+  <Fact> Public Sub BadOpenFailsAtOnce()
+    Dim ex = Assert.Throws(Of ApplicationException)(Function() OpenBad())
+    Assert.NotEmpty(ex.Message)
+  End Sub
+
+  <Fact> Public Sub FetchesScalarDatasetAndView()
+    Using db As DataBase = Filled()
+      Assert.Equal(3, CInt(db.ExecuteScalar("SELECT COUNT(*) FROM " & Table)))
+      Dim rows = db.ExecuteDataset("SELECT id, name FROM " & Table & " ORDER BY id").Tables(0).Rows
+      Assert.Equal(3, rows.Count)
+      Assert.Equal("b", CStr(rows(1)("name")))
+      Assert.Equal(DBNull.Value, rows(2)("name"))
+      Dim view As DataView = db.ExtractDataView("SELECT id, name FROM " & Table & " WHERE id > 1 ORDER BY id")
+      Assert.Equal(2, view.Count)
+      Assert.Equal(3, CInt(view(1)("id")))
+    End Using
+  End Sub
+
+  <Fact> Public Sub ReadsRowsWithAReader()
+    Using db As DataBase = Filled()
+      Dim ids As New List(Of Integer)
+      Using reader As IDataReader = db.ExecuteReader("SELECT id FROM " & Table & " ORDER BY id DESC")
+        While reader.Read()
+          ids.Add(CInt(reader(0)))
+        End While
+      End Using
+      Assert.Equal({3, 2, 1}, ids)
+    End Using
+  End Sub
+
+  <Fact> Public Sub UpdatesDeletesAndCloses()
+    Dim db As DataBase = Filled()
+    Assert.Equal(2, db.ExecuteNonQuery("UPDATE " & Table & " SET name = 'z' WHERE id < 3"))
+    Assert.Equal(1, db.ExecuteNonQuery("DELETE FROM " & Table & " WHERE id = 3"))
+    Assert.Equal(2, CInt(db.ExecuteScalar("SELECT COUNT(*) FROM " & Table & " WHERE name = 'z'")))
+    db.Dispose()
+    Assert.Equal(ConnectionState.Closed, db.GetConnection.State)
+  End Sub
+End Class
+
+Public Class MySqlJobs
+  Inherits JobTests
+  Private Shared ReadOnly Server As String = If(Environment.GetEnvironmentVariable("MILARA_MYSQL"), "127.0.0.1:3306")
+
+  Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.MY_SQL
+  Protected Overrides Function Open() As DataBase
+    Return New DataBase(Kind, "milara_test", "milara", Server, "milara")
+  End Function
+  Protected Overrides Function OpenBad() As DataBase
+    Return New DataBase(Kind, "milara_test", "wrong", Server, "milara")
+  End Function
+
+  <Fact> Public Sub RunsTheSqlTextHelpersOnTheServer()
+    Dim k = DBServerType.MY_SQL
+    Using db As DataBase = Filled()
+      Dim stdDev = db.ExecuteScalar("SELECT " & DataBase.GetStdDevFunction(k) & "(" & DataBase.MakeNumericData(k, "Data_Value") & _
+                                    ") FROM " & Table & " WHERE " & DataBase.GetNumericValues("Data_Value", k))
+      Assert.Equal(3.2404, Math.Round(CDbl(stdDev), 4))
+      Dim rows = db.ExecuteDataset("SELECT " & DataBase.GetConcatenatedValues("id,name", k) & ", " & DataBase.TypeCastToString("id", k) & _
+                                   ", " & DataBase.MakeRegionalNumericData(k, "Data_Value") & " FROM " & Table & " WHERE name <> '" & _
+                                   DataBase.RemoveQuotes("it's") & "' " & DataBase.GetAccurateSort("ORDER BY Data_Value desc", k)).Tables(0).Rows
+      Assert.Equal({"1_a", "1", "2", "2_b", "2", "10"}, rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) CStr(v)))
+    End Using
+  End Sub
+End Class
