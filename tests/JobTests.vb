@@ -5,9 +5,8 @@ Imports Xunit
 ''' <summary>The jobs of JOBS.md 1 and 3 to 7, one body for every server type.</summary>
 Public MustInherit Class JobTests
   Protected MustOverride ReadOnly Property Kind As DBServerType
-  Protected MustOverride Function Open() As DataBase
-  ''' <summary>Opens with a wrong password, file or database.</summary>
-  Protected MustOverride Function OpenBad() As DataBase
+  ''' <summary>Opens the test database, or when bad, with a wrong password, file or database.</summary>
+  Protected MustOverride Function Open(Optional bad As Boolean = False) As DataBase
 
   Protected ReadOnly Table As String = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
 
@@ -27,7 +26,7 @@ Public MustInherit Class JobTests
   End Sub
 
   <Fact> Public Sub BadOpenFailsAtOnce()
-    Dim ex = Assert.Throws(Of ApplicationException)(Function() OpenBad())
+    Dim ex = Assert.Throws(Of ApplicationException)(Function() Open(True))
     Assert.NotEmpty(ex.Message)
   End Sub
 
@@ -71,11 +70,8 @@ Public Class MySqlJobs
   Private Shared ReadOnly Server As String = If(Environment.GetEnvironmentVariable("MILARA_MYSQL"), "127.0.0.1:3306")
 
   Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.MY_SQL
-  Protected Overrides Function Open() As DataBase
-    Return New DataBase(Kind, "milara_test", "milara", Server, "milara")
-  End Function
-  Protected Overrides Function OpenBad() As DataBase
-    Return New DataBase(Kind, "milara_test", "wrong", Server, "milara")
+  Protected Overrides Function Open(Optional bad As Boolean = False) As DataBase
+    Return New DataBase(Kind, "milara_test", If(bad, "wrong", "milara"), Server, "milara")
   End Function
 
   <Fact> Public Sub RunsTheSqlTextHelpersOnTheServer()
@@ -90,4 +86,25 @@ Public Class MySqlJobs
       Assert.Equal({"1_a", "1", "2", "2_b", "2", "10"}, rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) CStr(v)))
     End Using
   End Sub
+End Class
+
+''' <summary>MS_ACCESS and ORACLE run on the OleDb stand-in, over a SQLite file that the test makes.</summary>
+Public Class AccessJobs
+  Inherits JobTests
+  Private ReadOnly File As String = IO.Path.GetTempFileName()
+
+  Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.MS_ACCESS
+  Protected Overrides Function Open(Optional bad As Boolean = False) As DataBase
+    Return New DataBase(Kind, File & If(bad, ".missing", ""), "")
+  End Function
+End Class
+
+Public Class OracleJobs
+  Inherits JobTests
+  Private ReadOnly File As String = IO.Path.GetTempFileName()
+
+  Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.ORACLE
+  Protected Overrides Function Open(Optional bad As Boolean = False) As DataBase
+    Return New DataBase(Kind, "", "secret", File & If(bad, ".missing", ""), "scott")
+  End Function
 End Class
