@@ -102,8 +102,21 @@ Namespace System.Data.OleDb
     End Function
 
     Public Function ExecuteNonQuery() As Integer
+      Dim before As Long = TotalChanges()
       Using command As DbCommand = Inner()
-        Return command.ExecuteNonQuery()
+        Dim count As Integer = command.ExecuteNonQuery()
+        ' Microsoft.Data.Sqlite gives DDL the count of the last INSERT, UPDATE or DELETE again, so
+        ' SQLite's count comes from its running total instead.
+        Return If(count < 0 OrElse before < 0, count, CInt(TotalChanges() - before))
+      End Using
+    End Function
+
+    ''' <summary>SQLite's total of changed rows on this connection; -1 for another provider.</summary>
+    Private Function TotalChanges() As Long
+      If Not TypeOf Connection.Inner Is SqliteConnection Then Return -1
+      Using command As DbCommand = Connection.Inner.CreateCommand()
+        command.CommandText = "SELECT total_changes()"
+        Return CLng(command.ExecuteScalar())
       End Using
     End Function
 
