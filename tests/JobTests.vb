@@ -60,6 +60,7 @@ Public MustInherit Class JobTests
     Assert.Equal(2, db.ExecuteNonQuery("UPDATE " & Table & " SET name = 'z' WHERE id < 3"))
     Assert.Equal(1, db.ExecuteNonQuery("DELETE FROM " & Table & " WHERE id = 3"))
     Assert.Equal(2, CInt(db.ExecuteScalar("SELECT COUNT(*) FROM " & Table & " WHERE name = 'z'")))
+    Assert.True(db.ExecuteNonQuery("DROP TABLE " & Table) < 1)
     db.Dispose()
     Assert.Equal(ConnectionState.Closed, db.GetConnection.State)
   End Sub
@@ -107,4 +108,18 @@ Public Class OracleJobs
   Protected Overrides Function Open(Optional bad As Boolean = False) As DataBase
     Return New DataBase(Kind, "", "secret", File & If(bad, ".missing", ""), "scott")
   End Function
+End Class
+
+''' <summary>SQL_Server and SQL_Server_OLE run against the SQL Server stand-in whose "host,port" MILARA_SQLSERVER names.</summary>
+Public Class SqlServerJobs
+  Inherits JobTests
+  Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.SQL_Server
+  Protected Overrides Function Open(Optional bad As Boolean = False) As DataBase
+    Return New DataBase(Kind, If(bad, "no_such_db", "milara_test"), "pw", Environment.GetEnvironmentVariable("MILARA_SQLSERVER"), "sa")
+  End Function
+End Class
+
+Public Class SqlServerOleJobs
+  Inherits SqlServerJobs
+  Protected Overrides ReadOnly Property Kind As DBServerType = DBServerType.SQL_Server_OLE
 End Class
