@@ -13,11 +13,13 @@ Module Program
     End If
     Dim kind = CType([Enum].Parse(GetType(DBServerType), args(0)), DBServerType)
     Using db = If(args.Length = 6, New DataBase(kind, args(1), args(2), args(3), args(4)), New DataBase(kind, args(1), args(2)))
-      Dim result As DataSet = db.ExecuteDataset(args(args.Length - 1))
-      If result Is Nothing Then
-        Console.Error.WriteLine("the SQL failed")
+      Dim result As DataSet
+      Try
+        result = db.ExecuteDataset(args(args.Length - 1))
+      Catch ex As Exception
+        Console.Error.WriteLine("the SQL failed: " & ex.Message)
         Return 1
-      End If
+      End Try
       For Each table As DataTable In result.Tables
         For Each row As DataRow In table.Rows
           Console.WriteLine(String.Join(vbTab, row.ItemArray))

@@ -252,6 +252,7 @@ Public Class DataBase
           Return sdataset.Copy()
       End Select
     Catch exp As Exception
+      Throw
     Finally
       ' Parameters are cleared before disposal so any parameter objects are detached from this
       ' command and could be attached to another.
@@ -638,9 +639,9 @@ Public Class DataBase
           Return "ISNUMERIC(" & p_ColumName & ")"
         End If
       Case DBServerType.MY_SQL
-        Return "CAST(" & p_ColumName & " as SIGNED) IS NOT NULL "
+        Return p_ColumName & " REGEXP '^[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)$' "
       Case DBServerType.ORACLE
-        Return "CAST(" & p_ColumName & " as SIGNED) IS NOT NULL "
+        Return "REGEXP_LIKE(" & p_ColumName & ", '^[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)$') "
       Case DBServerType.SQL_Server
         Return "ISNUMERIC(" & p_ColumName & ")" & "=1"
       Case DBServerType.SQL_Server_OLE
@@ -659,8 +660,8 @@ Public Class DataBase
   ''' <returns>Comaprision String</returns>
   Public Shared Function MakeRegionalNumericData(ByVal p_ServerType As DBServerType, ByVal p_ColumName As String) As String
     ' Same locale rewrite as GetNumericValues, then wrapped by MakeNumericData. On SQL Server,
-    ' col gives cast((col) as float). On MySQL and Oracle the result is the CAST to SIGNED, so
-    ' it is an integer type.
+    ' col gives cast((col) as float). On MySQL it is the CAST to DOUBLE and on Oracle the CAST
+    ' to NUMBER, so decimals are kept.
     Select Case p_ServerType
       Case DBServerType.MS_ACCESS
         'Check if the Decimal value is same as Regional Settings  
@@ -677,9 +678,9 @@ Public Class DataBase
           Return MakeNumericData(p_ServerType, p_ColumName)
         End If
       Case DBServerType.MY_SQL
-        Return MakeNumericData(p_ServerType, "CAST(" & p_ColumName & " as SIGNED)")
+        Return MakeNumericData(p_ServerType, "CAST(" & p_ColumName & " as DOUBLE)")
       Case DBServerType.ORACLE
-        Return MakeNumericData(p_ServerType, "CAST(" & p_ColumName & " as SIGNED)")
+        Return MakeNumericData(p_ServerType, "CAST(" & p_ColumName & " as NUMBER)")
       Case DBServerType.SQL_Server
         Return MakeNumericData(p_ServerType, "(" & p_ColumName & ")")
       Case DBServerType.SQL_Server_OLE
@@ -733,17 +734,19 @@ Public Class DataBase
     Dim arrColumns() As String = Split(p_sVals, ",")
     Dim iLoop As Integer
     Dim strName As String = ""
+    Dim sJoin As String = IIf(p_ServerType = DBServerType.ORACLE, " || ", " + ")
 
     ' Joins the columns with '_' between them. For "A,B" on SQL Server this gives cast(A as
-    ' varchar (60)) + '_' + cast(B as varchar (60)). On MySQL it gives CONCAT(A,'_',B). On all
-    ' listed servers a null in any column makes the whole result null.
+    ' varchar (60)) + '_' + cast(B as varchar (60)); Oracle joins with || instead of +. On MySQL
+    ' it gives CONCAT(A,'_',B). A null in any column makes the whole result null, except on
+    ' Oracle, whose || takes a null as an empty string.
     For iLoop = 0 To UBound(arrColumns)
       Select Case p_ServerType
         Case DBServerType.SQL_Server, DBServerType.MS_ACCESS, DBServerType.ORACLE, DBServerType.SQL_Server_OLE
           If strName.Length = 0 Then
             strName = TypeCastToString(arrColumns(iLoop), p_ServerType)
           Else
-            strName = strName & " + " & "'" & "_" & "'" & " + " & TypeCastToString(arrColumns(iLoop), p_ServerType)
+            strName = strName & sJoin & "'" & "_" & "'" & sJoin & TypeCastToString(arrColumns(iLoop), p_ServerType)
           End If
         Case DBServerType.MY_SQL
           If strName.Length = 0 Then
@@ -796,17 +799,20 @@ Public Class DataBase
       Case DBServerType.SQL_Server, DBServerType.SQL_Server_OLE
         ' The direction is read from the end of the whole string, so it must end in "asc" or
         ' "desc". Otherwise SQL Server gets the string unchanged.
+        ' Where the leading number ends. A minus before a digit counts as part of it, so "-5" and
+        ' "-5a" give -5.
+        Dim sLeading As String = "PATINDEX('%[^0-9.]%', CASE WHEN Data_Value LIKE '-[0-9]%' THEN STUFF(Data_Value, 1, 1, '0') ELSE Data_Value END)"
         If Right(sSortString, 3).ToLower = "asc" Then
           ' Every occurrence of Data_Value becomes three sort keys. The first ranks values made
           ' only of digits, '.' and '-' (group 1) before all others (group 2). The second orders
           ' by the leading number cast to Real. The third orders by the raw text. Ascending
           ' "10", "9", "9a" gives 9, 10, 9a: "9a" has a letter at position 2, so its length of 2
           ' differs from the 1-character prefix, placing it in group 2.
-          sSortString = sSortString.Replace("Data_Value", "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END,  CASE WHEN (PATINDEX('%[^0-9.]%', Data_Value) > 0) THEN (CAST(LEFT(Data_Value, PATINDEX('%[^0-9.]%', Data_Value) - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END, Data_Value")
+          sSortString = sSortString.Replace("Data_Value", "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END,  CASE WHEN (" & sLeading & " > 0) THEN (CAST(LEFT(Data_Value, " & sLeading & " - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END, Data_Value")
         ElseIf Right(sSortString, 4).ToLower = "desc" Then
           ' DESC is written onto the first two keys here. The third key keeps the trailing
           ' "desc" of the original string.
-          sSortString = sSortString.Replace("Data_Value", "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END DESC,  CASE WHEN (PATINDEX('%[^0-9.]%', Data_Value) > 0) THEN (CAST(LEFT(Data_Value, PATINDEX('%[^0-9.]%', Data_Value) - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END DESC, Data_Value")
+          sSortString = sSortString.Replace("Data_Value", "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END DESC,  CASE WHEN (" & sLeading & " > 0) THEN (CAST(LEFT(Data_Value, " & sLeading & " - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END DESC, Data_Value")
         End If
     End Select
 

@@ -40,6 +40,7 @@ Public MustInherit Class JobTests
       Dim view As DataView = db.ExtractDataView("SELECT id, name FROM " & Table & " WHERE id > 1 ORDER BY id")
       Assert.Equal(2, view.Count)
       Assert.Equal(3, CInt(view(1)("id")))
+      Assert.ThrowsAny(Of Common.DbException)(Function() db.ExecuteDataset("SELECT nothing_here FROM " & Table))
     End Using
   End Sub
 
@@ -78,13 +79,14 @@ Public Class MySqlJobs
   <Fact> Public Sub RunsTheSqlTextHelpersOnTheServer()
     Dim k = DBServerType.MY_SQL
     Using db As DataBase = Filled()
+      db.ExecuteNonQuery("INSERT INTO " & Table & " VALUES (4, 'it''s', 'abc')")
       Dim stdDev = db.ExecuteScalar("SELECT " & DataBase.GetStdDevFunction(k) & "(" & DataBase.MakeNumericData(k, "Data_Value") & _
                                     ") FROM " & Table & " WHERE " & DataBase.GetNumericValues("Data_Value", k))
       Assert.Equal(3.2404, Math.Round(CDbl(stdDev), 4))
       Dim rows = db.ExecuteDataset("SELECT " & DataBase.GetConcatenatedValues("id,name", k) & ", " & DataBase.TypeCastToString("id", k) & _
                                    ", " & DataBase.MakeRegionalNumericData(k, "Data_Value") & " FROM " & Table & " WHERE name <> '" & _
                                    DataBase.RemoveQuotes("it's") & "' " & DataBase.GetAccurateSort("ORDER BY Data_Value desc", k)).Tables(0).Rows
-      Assert.Equal({"1_a", "1", "2", "2_b", "2", "10"}, rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) CStr(v)))
+      Assert.Equal({"1_a", "1", "2.5", "2_b", "2", "10"}, rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) CStr(v)))
     End Using
   End Sub
 End Class

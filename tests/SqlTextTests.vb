@@ -8,7 +8,8 @@ Public Class SqlTextTests
                                                      DBServerType.SQL_Server, DBServerType.SQL_Server_OLE}
   ''' <summary>Data_Value with its "." swapped for a "," separator, as Access is given it.</summary>
   Private Const Comma As String = " iif(instr(Data_Value, "".""), mid(Data_Value, 1, instr(Data_Value, ""."") - 1) + "","" + mid(Data_Value, instr(Data_Value, ""."") + 1),  mid(Data_Value, 1, instr(Data_Value, ""."")) + mid(Data_Value, instr(Data_Value, ""."") + 1)) "
-  Private Const SortKeys As String = "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END{0},  CASE WHEN (PATINDEX('%[^0-9.]%', Data_Value) > 0) THEN (CAST(LEFT(Data_Value, PATINDEX('%[^0-9.]%', Data_Value) - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END{0}, Data_Value"
+  Private Const Leading As String = "PATINDEX('%[^0-9.]%', CASE WHEN Data_Value LIKE '-[0-9]%' THEN STUFF(Data_Value, 1, 1, '0') ELSE Data_Value END)"
+  Private Const SortKeys As String = "CASE WHEN LEN(Data_Value) = LEN(LEFT(Data_Value, PATINDEX('%[^0-9.-]%', Data_Value + ' ') - 1)) THEN 1 ELSE 2 END{0},  CASE WHEN ({1} > 0) THEN (CAST(LEFT(Data_Value, {1} - 1) AS Real)) ELSE (CAST(Data_Value AS Real)) END{0}, Data_Value"
 
   Private Shared Sub Expect(write As Func(Of DBServerType, String), ParamArray expected As String())
     Assert.Equal(expected, Kinds.Select(write).ToArray())
@@ -46,10 +47,10 @@ Public Class SqlTextTests
       Dim access = If(separator = ".", "X", Comma)
       UnderSeparator(separator,
         Sub()
-          Expect(Function(k) DataBase.GetNumericValues("X", k), "ISNUMERIC(" & access & ")", "CAST(X as SIGNED) IS NOT NULL ",
-                 "CAST(X as SIGNED) IS NOT NULL ", "ISNUMERIC(X)=1", "ISNUMERIC(X)=1")
-          Expect(Function(k) DataBase.MakeRegionalNumericData(k, "X"), "cdbl(" & access & ")", "CAST(X as SIGNED)",
-                 "CAST(X as SIGNED)", "cast((X) as float)", "cast((X) as float)")
+          Expect(Function(k) DataBase.GetNumericValues("X", k), "ISNUMERIC(" & access & ")", "X REGEXP '^[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)$' ",
+                 "REGEXP_LIKE(X, '^[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)$') ", "ISNUMERIC(X)=1", "ISNUMERIC(X)=1")
+          Expect(Function(k) DataBase.MakeRegionalNumericData(k, "X"), "cdbl(" & access & ")", "CAST(X as DOUBLE)",
+                 "CAST(X as NUMBER)", "cast((X) as float)", "cast((X) as float)")
         End Sub)
     Next
   End Sub
@@ -57,13 +58,13 @@ Public Class SqlTextTests
   <Fact> Public Sub ConcatenatesOneOrSeveralColumns()
     Expect(Function(k) DataBase.GetConcatenatedValues("A", k), "cstr(A)", "CONCAT(A)", "cast(A as varchar2 (60))", "cast(A as varchar (60))", "cast(A as varchar (60))")
     Expect(Function(k) DataBase.GetConcatenatedValues("A,B,C", k), "cstr(A) + '_' + cstr(B) + '_' + cstr(C)", "CONCAT(A,'_',B,'_',C)",
-           "cast(A as varchar2 (60)) + '_' + cast(B as varchar2 (60)) + '_' + cast(C as varchar2 (60))",
+           "cast(A as varchar2 (60)) || '_' || cast(B as varchar2 (60)) || '_' || cast(C as varchar2 (60))",
            "cast(A as varchar (60)) + '_' + cast(B as varchar (60)) + '_' + cast(C as varchar (60))",
            "cast(A as varchar (60)) + '_' + cast(B as varchar (60)) + '_' + cast(C as varchar (60))")
   End Sub
 
   <Fact> Public Sub AccurateSortRewritesDataValue()
-    Dim asc = String.Format(SortKeys, "") & " asc", desc = String.Format(SortKeys, " DESC") & " desc"
+    Dim asc = String.Format(SortKeys, "", Leading) & " asc", desc = String.Format(SortKeys, " DESC", Leading) & " desc"
     UnderSeparator(".",
       Sub()
         Expect(Function(k) DataBase.GetAccurateSort("Data_Value asc", k), "iif(isnumeric(Data_Value), cdbl(Data_Value)) asc",
