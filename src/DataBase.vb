@@ -1,8 +1,3 @@
-Imports System.Data.Common
-Imports System.Web
-Imports System.Xml
-Imports System.IO
-
 ''' <summary>
 ''' Wraps one open connection to Access, MySQL, SQL Server or Oracle and runs text queries on it.
 ''' Every method branches on m_ServerType, so adding a server type means adding a Case to each
@@ -180,7 +175,7 @@ Public Class DataBase
           DirectCast(m_Conn, SqlClient.SqlConnection).Open()
         Case DBServerType.SQL_Server_OLE
           m_Conn = New OleDb.OleDbConnection(GetConnectionString(p_ServerType, p_DbName, p_Password, p_ServerName, p_UserName))
-          DirectCast(m_Conn, System.Data.OleDb.OleDbConnection).Open()
+          DirectCast(m_Conn, OleDb.OleDbConnection).Open()
       End Select
       ' Set only after Open succeeded, so an instance always carries a type matching the live
       ' connection.
@@ -274,7 +269,7 @@ Public Class DataBase
               .Dispose()
             End With
           Case DBServerType.SQL_Server
-            With CType(objCommand, Data.SqlClient.SqlCommand)
+            With CType(objCommand, SqlClient.SqlCommand)
               .Parameters.Clear()
               .Dispose()
             End With
@@ -512,7 +507,7 @@ Public Class DataBase
         End With
       Case DBServerType.SQL_Server
         With CType(command, SqlClient.SqlCommand)
-          .Connection = CType(m_Conn, System.Data.SqlClient.SqlConnection)
+          .Connection = CType(m_Conn, SqlClient.SqlConnection)
           .CommandText = Query
           .CommandType = CommandType.Text
         End With
@@ -571,8 +566,8 @@ Public Class DataBase
           Next
         End With
       Case DBServerType.SQL_Server
-        With CType(command, Data.SqlClient.SqlCommand)
-          For Each p As Data.SqlClient.SqlParameter In commandParameters
+        With CType(command, SqlClient.SqlCommand)
+          For Each p As SqlClient.SqlParameter In commandParameters
             If p.Direction = ParameterDirection.InputOutput And p.Value Is Nothing Then
               p.Value = Nothing
             End If
@@ -591,7 +586,7 @@ Public Class DataBase
     End Select
   End Sub
 
-#End Region '" Attach Paramters : Private"
+#End Region '"  Attach Parameters : Private"
 
 #Region " Database Specific property and functions "
 
@@ -822,7 +817,7 @@ Public Class DataBase
 
 #End Region '" Database Specific property and functions "
 
-#Region " Common functions used for XML usage"
+#Region " Common functions "
   '''<summary>
   ''' This function removes the Single quote from the passed value
   '''</summary>
@@ -856,7 +851,7 @@ Public Class DataBase
     Return sFileName
   End Function
 
-#End Region '" Common functions used for XML usage"
+#End Region '" Common functions "
 
 
 End Class '""DataBase""
