@@ -194,7 +194,7 @@ Public Class DataBase
   '''</summary>
   '''<param name="Query">SQL query</param>
   Public Function ExecuteDataset(ByVal Query As String) As DataSet
-    Dim objCommand As Object = New Object
+    Dim objCommand As Object = Nothing
     Dim sdataset As New DataSet
     Try
       Select Case m_ServerType
@@ -246,8 +246,6 @@ Public Class DataBase
           End With
           Return sdataset.Copy()
       End Select
-    Catch exp As Exception
-      Throw
     Finally
       ' Parameters are cleared before disposal so any parameter objects are detached from this
       ' command and could be attached to another.
@@ -602,9 +600,9 @@ Public Class DataBase
       Case DBServerType.ORACLE
         Return p_FieldName
       Case DBServerType.SQL_Server
-        Return "cast" & "(" & p_FieldName & " as " & "float" & ")"
+        Return "cast(" & p_FieldName & " as float)"
       Case DBServerType.SQL_Server_OLE
-        Return "cast" & "(" & p_FieldName & " as " & "float" & ")"
+        Return "cast(" & p_FieldName & " as float)"
     End Select
   End Function
 
@@ -617,10 +615,10 @@ Public Class DataBase
         Dim sDecimal As String, sSeparator As String
         'Check if the Decimal value is same as Regional Settings  
         sDecimal = """" & "." & """"
-        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator.ToString()
+        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
         ' Equivalent to testing whether the culture's decimal separator is something other than
         ' ".". Only then is the value rewritten.
-        If sDecimal <> """" & (sSeparator & """") Then
+        If sDecimal <> """" & sSeparator & """" Then
           ' This expression is built on the column Data_Value whatever p_ColumName holds. It
           ' replaces the first "." with the culture separator. With "," as separator, "3.5"
           ' becomes "3" + "," + "5" = "3,5". With no ".", instr gives 0, mid(x, 1, 0) is "" and
@@ -638,9 +636,9 @@ Public Class DataBase
       Case DBServerType.ORACLE
         Return "REGEXP_LIKE(" & p_ColumName & ", '^[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)$') "
       Case DBServerType.SQL_Server
-        Return "ISNUMERIC(" & p_ColumName & ")" & "=1"
+        Return "ISNUMERIC(" & p_ColumName & ")=1"
       Case DBServerType.SQL_Server_OLE
-        Return "ISNUMERIC(" & p_ColumName & ")" & "=1"
+        Return "ISNUMERIC(" & p_ColumName & ")=1"
     End Select
 
   End Function
@@ -662,8 +660,8 @@ Public Class DataBase
         'Check if the Decimal value is same as Regional Settings  
         Dim sDecimal As String, sSeparator As String
         sDecimal = """" & "." & """"
-        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator.ToString()
-        If sDecimal <> """" & (sSeparator & """") Then
+        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
+        If sDecimal <> """" & sSeparator & """" Then
           Dim Valstr As String = " iif(instr(Data_Value, " & sDecimal & "), mid(Data_Value, 1, instr(Data_Value, " _
                                  & sDecimal & ") - 1) + """ & sSeparator & """ + mid(Data_Value, instr(Data_Value, " _
                                  & sDecimal & ") + 1),  mid(Data_Value, 1, instr(Data_Value, " _
@@ -711,13 +709,13 @@ Public Class DataBase
       Case DBServerType.MS_ACCESS
         Return "cstr(" & p_Value & ")"
       Case DBServerType.MY_SQL
-        Return "CAST(" & p_Value & " AS " & "CHAR" & ")"
+        Return "CAST(" & p_Value & " AS CHAR)"
       Case DBServerType.ORACLE
-        Return "cast" & "(" & p_Value & " as " & "varchar2 (60)" & ")"
+        Return "cast(" & p_Value & " as varchar2 (60))"
       Case DBServerType.SQL_Server
-        Return "cast" & "(" & p_Value & " as " & "varchar (60)" & ")"
+        Return "cast(" & p_Value & " as varchar (60))"
       Case DBServerType.SQL_Server_OLE
-        Return "cast" & "(" & p_Value & " as " & "varchar (60)" & ")"
+        Return "cast(" & p_Value & " as varchar (60))"
     End Select
   End Function
 
@@ -729,7 +727,7 @@ Public Class DataBase
     Dim arrColumns() As String = Split(p_sVals, ",")
     Dim iLoop As Integer
     Dim strName As String = ""
-    Dim sJoin As String = IIf(p_ServerType = DBServerType.ORACLE, " || ", " + ")
+    Dim sJoin As String = If(p_ServerType = DBServerType.ORACLE, " || ", " + ")
 
     ' Joins the columns with '_' between them. For "A,B" on SQL Server this gives cast(A as
     ' varchar (60)) + '_' + cast(B as varchar (60)); Oracle joins with || instead of +. On MySQL
@@ -741,16 +739,16 @@ Public Class DataBase
           If strName.Length = 0 Then
             strName = TypeCastToString(arrColumns(iLoop), p_ServerType)
           Else
-            strName = strName & sJoin & "'" & "_" & "'" & sJoin & TypeCastToString(arrColumns(iLoop), p_ServerType)
+            strName = strName & sJoin & "'_'" & sJoin & TypeCastToString(arrColumns(iLoop), p_ServerType)
           End If
         Case DBServerType.MY_SQL
           If strName.Length = 0 Then
             strName = "CONCAT(" & arrColumns(iLoop)
             If UBound(arrColumns) = 0 Then strName = strName & ")"
           ElseIf iLoop = UBound(arrColumns) Then
-            strName = strName & "," & "'" & "_" & "'" & "," & arrColumns(iLoop) & ")"
+            strName = strName & ",'_'," & arrColumns(iLoop) & ")"
           Else
-            strName = strName & "," & "'" & "_" & "'" & "," & arrColumns(iLoop)
+            strName = strName & ",'_'," & arrColumns(iLoop)
           End If
       End Select
 
@@ -775,10 +773,10 @@ Public Class DataBase
         'Check if the Decimal value is same as Regional Settings  
         Dim sDecimal As String, sSeparator As String
         sDecimal = """" & "." & """"
-        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator.ToString()
+        sSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
         ' Access keeps the caller's direction because only the column name is replaced. Values
         ' that are not numeric yield Null from the iif and so sort together instead of as text.
-        If sDecimal <> """" & (sSeparator & """") Then
+        If sDecimal <> """" & sSeparator & """" Then
           Dim Valstr As String = " iif(instr(Data_Value, " & sDecimal & "), mid(Data_Value, 1, instr(Data_Value, " _
                                  & sDecimal & ") - 1) + """ & sSeparator & """ + mid(Data_Value, instr(Data_Value, " _
                                  & sDecimal & ") + 1),  mid(Data_Value, 1, instr(Data_Value, " _
